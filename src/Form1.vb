@@ -3,12 +3,12 @@ Public Class Form1
         Me.Hide()
         Dim retval As String = ""
 
-        Dim url As String = "c:\program files\sims\sims .net\simsload.ini"
-        Dim exeV As String = "s:\sims\setups\simsapplicationsetup.exe"
+        Dim iniPath As String = "c:\program files\sims\sims .net\simsload.ini"
+        Dim setupPath As String = "s:\sims\setups\simsapplicationsetup.exe"
 
-        If IO.File.Exists(url) Then
+        If IO.File.Exists(iniPath) Then
             Try
-                Dim sr As New IO.StreamReader(url)
+                Dim sr As New IO.StreamReader(iniPath)
                 ' This starts with one empty slot. An empty file leaves it as Nothing, so the
                 ' lookup below throws and the Local Error message is shown.
                 Dim words(0)() As Object
@@ -46,7 +46,7 @@ Public Class Form1
 
                         ' If the share is unreachable or the setup file is missing, this throws
                         ' and the Remote Error message is shown.
-                        Dim rfv As Object = System.Diagnostics.FileVersionInfo.GetVersionInfo(exeV)
+                        Dim rfv As Object = System.Diagnostics.FileVersionInfo.GetVersionInfo(setupPath)
                         Dim sevf As String = rfv.FileVersion
                         ' String.Compare needs the texts to be identical, so any difference in the
                         ' version, whether the local one is older or newer, leads to the upgrade
