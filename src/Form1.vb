@@ -1,7 +1,7 @@
 Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.Hide()
-        Dim retval As String = ""
+        Dim localVersion As String = ""
 
         Dim iniPath As String = "c:\program files\sims\sims .net\simsload.ini"
         Dim setupPath As String = "s:\sims\setups\simsapplicationsetup.exe"
@@ -24,34 +24,34 @@ Public Class Form1
                 End While
                 sr.Close()
                 Try
-                    Dim stuff As Integer
-                    For stuff = 0 To words.GetUpperBound(0)
+                    Dim row As Integer
+                    For row = 0 To words.GetUpperBound(0)
 
-                        Select Case CStr(words(stuff)(0))
+                        Select Case CStr(words(row)(0))
 
                             ' The key match is exact and case-sensitive with no trimming. If the
                             ' key appears more than once, the last value wins. A matching line
                             ' with no "=" throws when reading the value.
                             Case "SIMSApplicationSetup"
-                                retval = words(stuff)(1)
+                                localVersion = words(row)(1)
 
                         End Select
 
                     Next
 
                     ' This is caught by the handler for "Unable to find local version number".
-                    If retval = "" Then Throw New ArgumentException("Parameter not found exception")
+                    If localVersion = "" Then Throw New ArgumentException("Parameter not found exception")
 
                     Try
 
                         ' If the share is unreachable or the setup file is missing, this throws
                         ' and the Remote Error message is shown.
                         Dim rfv As Object = System.Diagnostics.FileVersionInfo.GetVersionInfo(setupPath)
-                        Dim sevf As String = rfv.FileVersion
+                        Dim serverVersion As String = rfv.FileVersion
                         ' String.Compare needs the texts to be identical, so any difference in the
                         ' version, whether the local one is older or newer, leads to the upgrade
                         ' prompt.
-                        Dim Result As Object = String.Compare(retval, sevf)
+                        Dim Result As Object = String.Compare(localVersion, serverVersion)
                         If Result = 0 Then
                             Button1.Text = "No upgrade required"
                             runSims()
