@@ -46,13 +46,11 @@ Public Class Form1
 
                         ' If the share is unreachable or the setup file is missing, this throws
                         ' and the Remote Error message is shown.
-                        Dim rfv As Object = System.Diagnostics.FileVersionInfo.GetVersionInfo(setupPath)
-                        Dim serverVersion As String = rfv.FileVersion
+                        Dim serverVersion As String = System.Diagnostics.FileVersionInfo.GetVersionInfo(setupPath).FileVersion
                         ' String.Compare needs the texts to be identical, so any difference in the
                         ' version, whether the local one is older or newer, leads to the upgrade
                         ' prompt.
-                        Dim Result As Object = String.Compare(localVersion, serverVersion)
-                        If Result = 0 Then
+                        If String.Compare(localVersion, serverVersion) = 0 Then
                             Button1.Text = "No upgrade required"
                             runSims()
                             ' Closing the main form ends the application, but the process already
